@@ -47,6 +47,20 @@ Partial Public Class AnimalMoverWindow
             _ConnString = value
         End Set
     End Property
+    ''' <summary>
+    ''' The chosen paddock's location GUID when the window closes; Guid.Empty when none was
+    ''' chosen.
+    ''' </summary>
+    Private _SelectedPaddock As Guid = Guid.Empty
+    Public Property SelectedPaddock() As Guid
+        Get
+            Return _SelectedPaddock
+        End Get
+        Set(ByVal value As Guid)
+            _SelectedPaddock = value
+        End Set
+    End Property
+
     Dim dbcls As New dbInteraction
 
     ''' <summary>
@@ -806,7 +820,7 @@ Partial Public Class AnimalMoverWindow
                         End If
                     End If
                 Else
-                    If dbcls.Animals_AddAnimalMovement(CType(r.Cells.Item("AnimalGUID").Value, Guid), SelectedPolyGUID, CDate(dtpMoveDate.Text), tbVendorDec.Text, tbMoveNote.Text, BatchGuid) Then
+                    If dbcls.Animals_AddAnimalMovement(New Guid(r.Cells.Item("AnimalGUID").Value.ToString), SelectedPolyGUID, CDate(dtpMoveDate.Text), tbVendorDec.Text, tbMoveNote.Text, BatchGuid) Then
                         Successes += 1
                     Else
                         Failures += 1

@@ -23,7 +23,7 @@ Public Class POIDecoration
 
         Dim borderPen As New Pen(New SolidColorBrush(Colors.Navy), 1.5)
         Dim ctrlWidth As Double = 5
-
+        drawingContext.DrawRectangle(backgroundBrush, borderPen, rectSize)
     End Sub
 
 

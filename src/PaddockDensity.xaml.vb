@@ -10,7 +10,7 @@ Imports VisualFarm.WPFShapeTextDecoration.TextShapeDecoration
 Imports Infragistics.Windows.Editors
 Imports ColorPickerControls
 
-Public Class PaddockDensityWindow
+Partial Public Class PaddockDensityWindow
     Inherits System.Windows.Window
     Private formloading As Boolean = True
     Private CurrentMap As dbInteraction.PropertyMap
@@ -20,44 +20,6 @@ Public Class PaddockDensityWindow
     Private CurrentGroup As DataTable
     Private _ConnString As String = ""
     Dim dbcls As New dbInteraction
-
-    Friend WithEvents PaddockDensity As VisualFarm.PaddockDensityWindow
-    Friend WithEvents MainGrid As System.Windows.Controls.Grid
-    Friend WithEvents ComboBox1 As System.Windows.Controls.ComboBox
-    Friend WithEvents Label2 As System.Windows.Controls.Label
-    Friend WithEvents Label1 As System.Windows.Controls.Label
-    Friend WithEvents dtpDate As Infragistics.Windows.Editors.XamDateTimeEditor
-    Friend WithEvents Slider1 As System.Windows.Controls.Slider
-    Friend WithEvents Label4 As System.Windows.Controls.Label
-    Friend WithEvents ScrollViewer1 As System.Windows.Controls.ScrollViewer
-    Friend WithEvents MasterCanvas As System.Windows.Controls.Canvas
-    Friend WithEvents MapPanTrans As System.Windows.Media.TranslateTransform
-    Friend WithEvents CustomGroupPopup As System.Windows.Controls.Primitives.Popup
-    Friend WithEvents mask As System.Windows.Controls.Border
-    Friend WithEvents StackPanel2 As System.Windows.Controls.StackPanel
-    Friend WithEvents Label11 As System.Windows.Controls.Label
-    Friend WithEvents Label12 As System.Windows.Controls.Label
-    Friend WithEvents Label13 As System.Windows.Controls.Label
-    Friend WithEvents XamNumericEditor1 As Infragistics.Windows.Editors.XamNumericEditor
-    Friend WithEvents XamNumericEditor2 As Infragistics.Windows.Editors.XamNumericEditor
-    Friend WithEvents Rectangle1 As System.Windows.Shapes.Rectangle
-    Friend WithEvents btnAdd As System.Windows.Controls.Button
-    Friend WithEvents btnCancel As System.Windows.Controls.Button
-    Friend WithEvents btnOK As System.Windows.Controls.Button
-    Friend WithEvents ColorPickerPopup As System.Windows.Controls.Primitives.Popup
-    Friend WithEvents mask2 As System.Windows.Controls.Border
-    Friend WithEvents picker1 As ColorPickerControls.ImageColorPicker
-    Friend WithEvents btnOK2 As System.Windows.Controls.Button
-    Friend WithEvents Border1 As System.Windows.Controls.Border
-    Friend WithEvents ColourSwatchSample As System.Windows.Shapes.Rectangle
-    Friend WithEvents btnCancelCP As System.Windows.Controls.Button
-    Friend WithEvents ComboBox2 As System.Windows.Controls.ComboBox
-    Friend WithEvents Label3 As System.Windows.Controls.Label
-    Friend WithEvents StackPanel1 As System.Windows.Controls.StackPanel
-    Friend WithEvents Label5 As System.Windows.Controls.Label
-    Friend WithEvents Slider2 As System.Windows.Controls.Slider
-    Friend WithEvents Label6 As System.Windows.Controls.Label
-    Friend WithEvents cbBG As System.Windows.Controls.CheckBox
 
     Public Property ConnString() As String
         Get
@@ -769,6 +731,11 @@ Public Class PaddockDensityWindow
         ColorPickerPopup.PlacementTarget = Rectangle1
         ColorPickerPopup.Placement = Primitives.PlacementMode.Bottom
         ColorPickerPopup.IsOpen = True
+    End Sub
+
+    Private Sub picker1_MouseLeftButtonUp(ByVal sender As Object, ByVal e As System.Windows.Input.MouseButtonEventArgs) Handles picker1.MouseLeftButtonUp
+        ' The swatch shows the colour just picked, which btnOK2 copies to Rectangle1.
+        ColourSwatchSample.Fill = New SolidColorBrush(picker1.SelectedColor)
     End Sub
 
     Private Sub btnCancelCP_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnCancelCP.Click

@@ -23,6 +23,20 @@ Partial Public Class PaddockSelectorWindow
         End Set
     End Property
 
+    ''' <summary>
+    ''' The chosen paddock's location GUID when the window closes; Guid.Empty when none was
+    ''' chosen.
+    ''' </summary>
+    Private _SelectedPaddock As Guid = Guid.Empty
+    Public Property SelectedPaddock() As Guid
+        Get
+            Return _SelectedPaddock
+        End Get
+        Set(ByVal value As Guid)
+            _SelectedPaddock = value
+        End Set
+    End Property
+
     Private dbcls As New dbInteraction
 
     Public Sub New()
@@ -188,6 +202,27 @@ Partial Public Class PaddockSelectorWindow
         Dim data As DataRowView = e.AddedItems(0)
         LoadProperty(data.Item(0))
         LoadSites(data.Item(0))
+    End Sub
+
+    Private Sub ComboBox2_SelectionChanged(ByVal sender As System.Object, ByVal e As System.Windows.Controls.SelectionChangedEventArgs)
+        ' Only a site the user picks counts. While code sets the site, formloading is raised.
+        If formloading OrElse IsNothing(ComboBox2.SelectedValue) Then Exit Sub
+        SelectedPolyGUID = New Guid(ComboBox2.SelectedValue.ToString)
+        Button1.IsEnabled = True
+        DeselectAllPolies()
+        ' Only the first paddock on that site is highlighted.
+        For Each obj In MasterCanvas.Children
+            Dim p As Polygon = TryCast(obj, Polygon)
+            If Not IsNothing(p) Then
+                Dim tag As Paddock = TryCast(p.Tag, Paddock)
+                If Not IsNothing(tag) AndAlso tag.PaddockGUID = SelectedPolyGUID Then
+                    ApplySelectedPolyStyle(p)
+                    p.Stroke = New SolidColorBrush(Colors.Red)
+                    p.StrokeThickness = 8.0
+                    Exit For
+                End If
+            End If
+        Next
     End Sub
 
     ''' <summary>

@@ -2114,6 +2114,21 @@ Namespace SB_WPF
             Return Nothing
         End Function
 
+        ' Like GetLVIObjectFromPoint, but returns what the drop targets read: the POI palette's
+        '      ListBoxItem itself, or for a location row a strPaddockRef with its code and GUID.
+        '
+        Private Shared Function GetObjectDataFromPoint(ByVal source As ListBox, ByVal point As Point, ByRef dataContainer As UIElement) As Object
+            Dim data As Object = GetLVIObjectFromPoint(source, point, dataContainer)
+            Dim row As DataRowView = TryCast(data, DataRowView)
+            If row IsNot Nothing Then
+                Dim PaddockRef As New strPaddockRef
+                PaddockRef.PaddockName = row("LocationCode").ToString
+                PaddockRef.PaddockGUID = New Guid(row("LocationGUID").ToString)
+                Return PaddockRef
+            End If
+            Return data
+        End Function
+
         Private Sub RemoveAdorner()
             If Me.dragAdorner IsNot Nothing Then
                 AdornerLayer.GetAdornerLayer(MasterGrid).Remove(Me.dragAdorner)
