@@ -593,7 +593,7 @@ Public Class dbInteraction
             Dim row(1) As Object
             Dim myReader As SqlDataReader = command.ExecuteReader()
             Do While myReader.Read()
-                row(0) = myReader("WorksheetName")
+                row(0) = myReader("FilterName")
                 row(1) = myReader("WhereClause")
                 dt.Rows.Add(row)
             Loop
