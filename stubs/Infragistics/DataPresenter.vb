@@ -6,6 +6,7 @@ Imports System.Data
 Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Data
+Imports System.Windows.Input
 Imports System.Windows.Markup
 Imports Infragistics.Windows.Controls
 
@@ -79,6 +80,15 @@ Namespace Infragistics.Windows.DataPresenter
                 Return New RecordManager(Me)
             End Get
         End Property
+
+        ''' <summary>
+        ''' A press on one of several selected rows keeps them all selected, so that they can be dragged.
+        ''' </summary>
+        Protected Overrides Sub OnPreviewMouseLeftButtonDown(ByVal e As MouseButtonEventArgs)
+            Dim row As DataGridRow = TryCast(ItemsControl.ContainerFromElement(Me, TryCast(e.OriginalSource, DependencyObject)), DataGridRow)
+            If Keyboard.Modifiers = ModifierKeys.None AndAlso SelectedRows.Count > 1 AndAlso row IsNot Nothing AndAlso row.IsSelected Then e.Handled = True
+            MyBase.OnPreviewMouseLeftButtonDown(e)
+        End Sub
 
         Friend ReadOnly Property SelectedRows() As IList
             Get
