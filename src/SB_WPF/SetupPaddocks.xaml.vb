@@ -528,6 +528,9 @@ Namespace SB_WPF
                     Me.CurrentMap.MapPolies(c).PolyPoints = GetPoints(Propp.Points, Propp)
                     c += 1
                 Next
+            Else
+                ' The last paddock was removed, so none of the loaded ones is saved again.
+                Me.CurrentMap.MapPolies = Nothing
             End If
             If POIsToSave.Count > 0 Then
                 'set POIs to save
@@ -549,6 +552,8 @@ Namespace SB_WPF
                     Me.CurrentMap.MapPOIs(c).POI_Desc = P_POI.POI_Desc
                     c += 1
                 Next
+            Else
+                Me.CurrentMap.MapPOIs = Nothing
             End If
 
             Me.dbcls.SaveMap(Me.CurrentMap)
