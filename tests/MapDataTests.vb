@@ -45,7 +45,7 @@ Public Class MapDataTests
         Dim prop As Guid = AddProperty("Save Farm")
         Dim north As Guid = AddLocation(prop, "North", "North paddock")
         Dim south As Guid = AddLocation(prop, "South", "")
-        Dim map As dbInteraction.PropertyMap = NewMap(prop, north, south)
+        Dim map As dbInteraction.PropertyMap = NewMap(prop, north, south, Guid.Empty)
         map.MapPropertyPoly = Points(0, 0, 200, 0, 150, 120, 200, 200, 0, 200)
         map.MapPolies(1).ColourGroup = "#FF0000FF"
 
@@ -58,7 +58,7 @@ Public Class MapDataTests
         Assert.Equal(40000.0, loaded.MapPixelArea)
         Assert.Equal("Hectares", loaded.AreaUnits)
         Assert.Equal("0,0 200,0 150,120 200,200 0,200", Xs(loaded.MapPropertyPoly))
-        Assert.Equal(2, loaded.MapPolies.Length)
+        Assert.Equal(3, loaded.MapPolies.Length)
         Dim n As dbInteraction.MapPolies = loaded.MapPolies.Single(Function(p) p.PolyGUID = map.MapPolies(0).PolyGUID)
         Assert.Equal(north, n.PaddockRef)
         Assert.Equal("North", n.PaddockName)
@@ -71,6 +71,8 @@ Public Class MapDataTests
         Assert.Equal("South", s.PaddockName)
         Assert.Equal("#FF0000FF", s.ColourGroup)
         Assert.Equal("100,0 190,0 190,90 100,90", Xs(s.PolyPoints))
+        ' A paddock with no location yet loads with no name.
+        Assert.Equal("", loaded.MapPolies.Single(Function(p) p.PaddockRef = Guid.Empty).PaddockName)
         Dim poi As dbInteraction.MapPOIs = Assert.Single(loaded.MapPOIs)
         Assert.Equal(12, poi.POI_X)
         Assert.Equal(34, poi.POI_Y)
