@@ -36,6 +36,7 @@ Public Class AdornerDragDrop
     ''' <remarks></remarks>
     Public Sub New(ByVal element As UIElement, ByVal elementToShow As UIElement, ByVal data As Object, Optional ByVal StyleToApply As Style = Nothing)
         MyBase.New(element)
+        Me.IsHitTestVisible = False ' the drag image must not hide the drop target under the pointer
 
         ' The types are compared exactly, so a subclass of ListBoxItem takes the Else branch. Data
         ' must not be Nothing here. Only this branch uses StyleToApply; the other two ignore it.

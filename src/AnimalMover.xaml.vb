@@ -839,14 +839,13 @@ Partial Public Class AnimalMoverWindow
 
             DetailsPopup.IsOpen = False
             DeselectAllPolies()
-            ' Highlights the first paddock polygon in child order and lists its animals, then
-            ' stops. SelectedPolyGUID is left unchanged, so the summary below still names the drop
-            ' destination.
+            ' Highlights the destination paddock's polygon and lists its animals. SelectedPolyGUID
+            ' is left unchanged, so the summary below still names the drop destination.
             For Each o As Object In MasterCanvas.Children
                 If o.GetType() Is GetType(Polygon) Then
                     Dim p As Polygon = TryCast(o, Polygon)
                     ParentPaddock = TryCast(p.Tag, Paddock)
-                    If Not IsNothing(ParentPaddock) Then
+                    If Not IsNothing(ParentPaddock) AndAlso ParentPaddock.PaddockGUID = SelectedPolyGUID Then
                         ApplySelectedPolyStyle(p)
                         LoadLocAnimals(ParentPaddock.PaddockGUID, ParentPaddock.PaddockName)
                         Exit For

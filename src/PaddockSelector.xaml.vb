@@ -95,6 +95,7 @@ Partial Public Class PaddockSelectorWindow
 
     Private Sub LoadProperty(ByVal Pguid As Guid)
         Try
+            ClearCanvas()
             CurrentMap = dbcls.LoadProperty(Pguid)
             ' The map is drawn only for a non-empty property GUID with at least one paddock
             ' polygon. In every other case, and on any exception, the canvas is cleared and the
