@@ -522,10 +522,11 @@ Namespace SB_WPF
                     Me.CurrentMap.MapPolies(c).PolyGUID = P_Paddock.PolyGUID
                     Me.CurrentMap.MapPolies(c).PaddockRef = P_Paddock.PaddockGUID
                     Me.CurrentMap.MapPolies(c).PaddockDesc = P_Paddock.PaddockDesc
-                    Me.CurrentMap.MapPolies(c).LabelAnchorX = P_Paddock.LabelAnchorX
-                    Me.CurrentMap.MapPolies(c).LabelAnchorY = P_Paddock.LabelAnchorY
                     Me.CurrentMap.MapPolies(c).ColourGroup = IIf(IsNothing(P_Paddock.ColourGroup), "", P_Paddock.ColourGroup)
                     Me.CurrentMap.MapPolies(c).PolyPoints = GetPoints(Propp.Points, Propp)
+                    ' The label anchor takes the same Move offset as the points.
+                    Me.CurrentMap.MapPolies(c).LabelAnchorX = P_Paddock.LabelAnchorX + Me.CurrentMap.MapPolies(c).PolyPoints(0).X - Propp.Points(0).X
+                    Me.CurrentMap.MapPolies(c).LabelAnchorY = P_Paddock.LabelAnchorY + Me.CurrentMap.MapPolies(c).PolyPoints(0).Y - Propp.Points(0).Y
                     c += 1
                 Next
             Else
@@ -930,8 +931,8 @@ Namespace SB_WPF
                 If Not IsNothing(p) Then
                     _movingstartedLabel = True
                     _movingLabel = p
-                    XOffset = e.GetPosition(p).X
-                    YOffset = e.GetPosition(p).Y
+                    XOffset = e.GetPosition(MasterCanvas).X
+                    YOffset = e.GetPosition(MasterCanvas).Y
                 End If
             End If
         End Sub
@@ -939,10 +940,10 @@ Namespace SB_WPF
         Private Sub Window1_PreviewMouseDown(ByVal sender As Object, ByVal e As System.Windows.Input.MouseButtonEventArgs) Handles Me.PreviewMouseLeftButtonDown
 
             'close tag select popup if not clicking on an tag
-            If e.Source.GetType IsNot GetType(System.Windows.Controls.Image) Then
+            If e.Source.GetType IsNot GetType(POI_Pin) Then
                 Popup1.IsOpen = False
             Else
-                Dim LV As ListBoxItem = TryCast(TryCast(e.Source, System.Windows.Controls.Image).Parent, ListBoxItem)
+                Dim LV As ListBoxItem = TryCast(TryCast(e.Source, POI_Pin).Parent, ListBoxItem)
                 If Not IsNothing(LV) Then
                     If LV.GetType IsNot GetType(ListBoxItem) Then
                         'close popup
@@ -1307,6 +1308,8 @@ Namespace SB_WPF
                     p.X += mlp.X
                     p.Y += mlp.Y
                     WPFShapeTextDecoration.TextShapeDecoration.SetAnchor(_movingLabel.AdornedElement, p)
+                    _movingLabel.RenderTransform = Transform.Identity
+                    _movingLabel.InvalidateVisual()
                     'Update Poly Label placement
                     Dim Shp As Polygon = TryCast(_movingLabel.AdornedElement, Polygon)
                     If Not IsNothing(Shp) Then
@@ -1362,6 +1365,7 @@ Namespace SB_WPF
                 UpdatePolyZindex(ActivePoly)
             ElseIf e.Source.GetType Is GetType(POI_Pin) Then
                 ActivePOI = e.Source
+                ActivePoly = Nothing
             ElseIf _moving Then
                 e.Handled = True
             End If
@@ -1490,8 +1494,8 @@ Namespace SB_WPF
                             Dim mPad As Paddock = TryCast(mp.Tag, Paddock)
                             If Not IsNothing(mPad) Then
                                 ' The same location already on another paddock. Answering Yes
-                                ' clears that paddock's reference. Either way this paddock takes
-                                ' the dropped location.
+                                ' clears that paddock's reference; any other answer leaves this
+                                ' paddock as it was.
                                 If mPad.PaddockGUID = PaddockRef.PaddockGUID And mPad.PaddockName = PaddockRef.PaddockName Then
                                     Dim Result As MsgBoxResult = MsgBox("The Location '" & PaddockRef.PaddockName & "' is already assigned to another paddock. Do you want to remove the existing " & _
                                     "reference and reassign this paddock to '" & PaddockRef.PaddockName & "'?", MsgBoxStyle.YesNoCancel, "Re-assign Paddock Reference?")
@@ -1505,6 +1509,10 @@ Namespace SB_WPF
                             End If
                         End If
                     Next
+                    If Not FinalDisplay Then
+                        ApplyNormalPolyStyle(p)
+                        Exit Sub
+                    End If
 
                     P_paddock.PaddockName = PaddockRef.PaddockName
                     P_paddock.PaddockGUID = PaddockRef.PaddockGUID
@@ -2389,11 +2397,13 @@ Namespace SB_WPF
                     ' The GUID is read first because LoadProperties replaces the ComboBox source,
                     ' which drops the selection.
                     Dim TPguid As Guid = Me.ComboBox1.SelectedValue
-                    ' Cleared before reloading so the SelectionChanged save prompt is not offered
-                    ' for the map just removed.
+                    ' Cleared before reloading, and again after it since ClearCanvas's emptied text
+                    ' boxes set it, so the SelectionChanged save prompt is not offered for the map
+                    ' just removed.
                     SaveRequired = False
                     dbcls.RemoveMap(CurrentMap)
                     LoadProperties()
+                    SaveRequired = False
                     ' Selecting the same property again reloads it as a fresh, empty map.
                     ComboBox1.SelectedValue = TPguid
                 End If
