@@ -152,6 +152,7 @@ Public Class dbInteraction
             Dim idx As Integer = 0
             While myReader.Read = True
                 ReDim Preserve MyMapPolies(idx)
+                MyMapPolies(idx).MapGUID = myReader(0)
                 MyMapPolies(idx).PolyGUID = myReader(1)
                 MyMapPolies(idx).PaddockRef = myReader(2)
                 MyMapPolies(idx).PaddockName = myReader(3).ToString
@@ -359,9 +360,10 @@ Public Class dbInteraction
 
     Function SaveMap(ByVal MapData As PropertyMap) As Boolean
 
-        ' Each delete and insert below opens its own connection and commits on its own. Any error
-        ' inside is caught and dropped, so a save that fails partway leaves the rows that were
-        ' already written.
+        ' Each delete and insert below opens its own connection and commits on its own. If the map
+        ' row cannot be written, nothing more is written and the result is False. Any later error
+        ' is caught and dropped, so a save that fails partway leaves the rows that were already
+        ' written.
         Try
             'Delete any existing map data associated with this PropertyGUID
             ClearPropertyData(MapData.PropertyGUID)
@@ -386,6 +388,7 @@ Public Class dbInteraction
                 myConnection.Open()
                 command.ExecuteNonQuery()
             Catch ex As Exception
+                Return False
             Finally
                 myConnection.Close()
             End Try
@@ -521,12 +524,13 @@ Public Class dbInteraction
 
                 Next
             End If
+            Return True
         Catch ex As Exception
         End Try
     End Function
 
     ''' <summary>
-    ''' The same four deletes as in SaveMap, with no inserts after them. Errors are swallowed, and
+    ''' The same deletes as in SaveMap, with no inserts after them. Errors are swallowed, and
     ''' no result is assigned.
     ''' </summary>
     Function RemoveMap(ByVal MapData As PropertyMap) As Boolean
@@ -535,7 +539,11 @@ Public Class dbInteraction
             ClearPropertyData(MapData.PropertyGUID)
             'Delete any PolyPoint data associated with the map
             ClearPolyPoints(MapData.MapGUID)
-            ClearPolyPoints(MapData.PropertyGUID)
+            If Not IsNothing(MapData.MapPolies) Then
+                For Each iPolies As MapPolies In MapData.MapPolies
+                    ClearPolyPoints(iPolies.PolyGUID)
+                Next
+            End If
             'Delete any map POI data
             ClearPOIs(MapData.MapGUID)
             'Delete any paddocks
@@ -698,7 +706,7 @@ Public Class dbInteraction
             myConnection.Open()
             ret = CType(command.ExecuteScalar(), String)
         Catch ex As Exception
-            Return CType(False, String)
+            Return ""
         Finally
             myConnection.Close()
         End Try

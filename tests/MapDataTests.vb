@@ -103,6 +103,32 @@ Public Class MapDataTests
     End Sub
 
     <Fact>
+    Public Sub LoadedMapSavesBackWhole()
+        Dim prop As Guid = AddProperty("Reloaded Farm")
+        Dim map As dbInteraction.PropertyMap = NewMap(prop, AddLocation(prop, "North", ""))
+        db.SaveMap(map)
+
+        db.SaveMap(db.LoadProperty(prop))
+        Dim loaded As dbInteraction.PropertyMap = db.LoadProperty(prop)
+
+        Dim only As dbInteraction.MapPolies = Assert.Single(loaded.MapPolies)
+        Assert.Equal(map.MapPolies(0).PolyGUID, only.PolyGUID)
+        Assert.Equal("0,0 90,0 90,90 0,90", Xs(only.PolyPoints))
+    End Sub
+
+    <Fact>
+    Public Sub MapRowThatFailsWritesNoPaddocks()
+        Dim prop As Guid = AddProperty("Unsaved Farm")
+        Dim map As dbInteraction.PropertyMap = NewMap(prop, AddLocation(prop, "North", ""))
+        map.AreaUnits = Nothing
+
+        db.SaveMap(map)
+
+        Assert.Null(db.LoadPolygons(map.MapGUID))
+        Assert.Null(db.LoadPOIs(map.MapGUID))
+    End Sub
+
+    <Fact>
     Public Sub RemovedMapLoadsAsANewMap()
         Dim prop As Guid = AddProperty("Removed Farm")
         Dim map As dbInteraction.PropertyMap = NewMap(prop, AddLocation(prop, "North", ""))

@@ -557,9 +557,8 @@ Namespace SB_WPF
                 Me.CurrentMap.MapPOIs = Nothing
             End If
 
-            Me.dbcls.SaveMap(Me.CurrentMap)
-
-            SaveRequired = False
+            ' A failed save leaves the map marked as changed.
+            If Me.dbcls.SaveMap(Me.CurrentMap) Then SaveRequired = False
         End Sub
 
         ''' <summary>
