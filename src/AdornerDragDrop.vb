@@ -132,6 +132,12 @@ Public Class AdornerDragDrop
 
             ' adding a poi_pin from the map
             Dim fromPoiPin As VisualFarm.SB_WPF.POI_Pin = TryCast(fromPoiPinContentControl.Content, VisualFarm.SB_WPF.POI_Pin)
+            If fromPoiPin Is Nothing Then
+                ' Any other content, such as an ordinary list item's, is drawn as a picture of the
+                ' element at the arranged origin.
+                ret.Content = New Border With {.Width = element.RenderSize.Width, .Height = element.RenderSize.Height, .Background = New VisualBrush(element), .VerticalAlignment = VerticalAlignment.Top, .HorizontalAlignment = Windows.HorizontalAlignment.Left}
+                Return ret
+            End If
             Dim toPoiPin As VisualFarm.SB_WPF.POI_Pin = New VisualFarm.SB_WPF.POI_Pin()
             ' The actual rendered size is copied so the clone matches the pin as it appears on the
             ' map. Only Fill and the optional style are carried over.

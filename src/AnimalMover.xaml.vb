@@ -77,8 +77,8 @@ Partial Public Class AnimalMoverWindow
     ''' LoadLocAnimals builds its DataView. Clearing formloading last enables zooming.
     ''' </summary>
     Private Sub PaddockSelector_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
-        dtpDate.Value = Date.Today
         dbcls.ConnString = ConnString
+        dtpDate.Value = Date.Today
         ClearCanvas()
         LoadWorksheet()
         LoadFilter()
@@ -96,6 +96,7 @@ Partial Public Class AnimalMoverWindow
         MasterCanvas.Background = brush
         Dim b As New SolidColorBrush(SystemColors.ControlLightColor)
         ScrollViewer1.Background = b
+        zIndex = 0
     End Sub
 
     Private Sub LoadProperties()
@@ -203,8 +204,8 @@ Partial Public Class AnimalMoverWindow
                 AddHandler p.MouseLeave, AddressOf DeSelectPoly
 
                 MasterCanvas.Children.Add(p)
-                ' zIndex is not reset when another property is loaded, so numbering carries on
-                ' from the previous map.
+                ' ClearCanvas resets zIndex, so each property's numbering starts again below the
+                ' mask's 999.
                 zIndex = zIndex + 1
                 Panel.SetZIndex(p, zIndex)
                 LabelsRequired = True
@@ -231,14 +232,13 @@ Partial Public Class AnimalMoverWindow
     ''' <summary>
     ''' Builds one polygon that traces the whole canvas square and then the map outline. WPF
     ''' polygons fill with the even-odd rule by default, so the area inside the map outline is left
-    ''' unfilled and only the outside is greyed. The canvas is declared 2000 by 2000, so ActualWidth
-    ''' serves as both width and height.
+    ''' unfilled and only the outside is greyed.
     ''' </summary>
     Private Function CreateInversePoly(ByVal p As Polygon) As Polygon
         Dim InversePoly As New Polygon()
         InversePoly.Points.Add(New Point(0, 0))
-        InversePoly.Points.Add(New Point(0, MasterCanvas.ActualWidth))
-        InversePoly.Points.Add(New Point(MasterCanvas.ActualWidth, MasterCanvas.ActualWidth))
+        InversePoly.Points.Add(New Point(0, MasterCanvas.ActualHeight))
+        InversePoly.Points.Add(New Point(MasterCanvas.ActualWidth, MasterCanvas.ActualHeight))
         InversePoly.Points.Add(New Point(MasterCanvas.ActualWidth, 0))
         InversePoly.Points.Add(New Point(0, 0))
         Dim r As PointCollection = p.Points
@@ -404,9 +404,11 @@ Partial Public Class AnimalMoverWindow
 
     ''' <summary>
     ''' The paddock under the cursor becomes the drop target while dragging. Moving off every
-    ''' paddock resets the target to Empty.
+    ''' paddock resets the target to Empty. A drag from outside the window, with no drag image,
+    ''' is ignored.
     ''' </summary>
     Private Sub Window1_DragOver(ByVal sender As Object, ByVal e As System.Windows.DragEventArgs) Handles Me.DragOver
+        If IsNothing(dragAdorner) Then Exit Sub
         dragAdorner.UpdatePosition(e.GetPosition(MasterGrid))
         If (e.Source.GetType Is GetType(Polygon)) Then
             Dim shape As Polygon = TryCast(e.Source, Polygon)
@@ -492,11 +494,11 @@ Partial Public Class AnimalMoverWindow
                 ' highlight while the others are reset.
                 If SelectedPolyGUID <> mp.PaddockGUID Then
                     p.Stroke = New SolidColorBrush(Colors.Black)
-                    p.StrokeThickness = 3
+                    p.StrokeThickness = 3 / MasterCanvas.LayoutTransform.Value.M11
                     If mp.ColourGroup.Length > 0 Then
                         Try
                             p.Fill = New SolidColorBrush(ColorConverter.ConvertFromString(mp.ColourGroup))
-                            p.StrokeThickness = 3
+                            p.StrokeThickness = 3 / MasterCanvas.LayoutTransform.Value.M11
                             p.Opacity = 0.3
                         Catch ex As Exception
                             p.Fill = New System.Windows.Media.SolidColorBrush(Brushes.White.Color)

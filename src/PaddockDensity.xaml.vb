@@ -52,6 +52,7 @@ Partial Public Class PaddockDensityWindow
         MasterCanvas.Background = rGrid
         Dim rScroll As New SolidColorBrush(SystemColors.ControlLightColor)
         ScrollViewer1.Background = rScroll
+        zIndex = 0
     End Sub
     Private Sub LoadProperties()
         Try
@@ -190,8 +191,7 @@ Partial Public Class PaddockDensityWindow
                 AddHandler p.MouseEnter, AddressOf SelectPoly
                 AddHandler p.MouseLeave, AddressOf DeSelectPoly
                 MasterCanvas.Children.Add(p)
-                ' ClearCanvas does not reset zIndex, so paddock numbering continues across
-                ' reloads.
+                ' ClearCanvas resets zIndex, so each reload numbers its paddocks from 1.
                 zIndex = zIndex + 1
                 Panel.SetZIndex(p, zIndex)
                 ' Labels are added on the next layout pass, once the polygons have been measured.
@@ -200,16 +200,16 @@ Partial Public Class PaddockDensityWindow
         End If
     End Sub
     ''' <summary>
-    ''' Builds a grey mask over everything outside the property outline. It traces a square from the
-    ''' origin with side ActualWidth, returns to the origin, then traces the outline. The Polygon
+    ''' Builds a grey mask over everything outside the property outline. It traces the canvas frame
+    ''' from the origin, returns to the origin, then traces the outline. The Polygon
     ''' default EvenOdd fill rule leaves the outline area unfilled as a hole.
     ''' </summary>
     Private Function CreateInversePoly(ByVal p As Polygon) As Polygon
         Dim tpoly As New Polygon
         'create points in Top Left,Bottom Left, Bottom Right, Top Right and close poly
         tpoly.Points.Add(New Point(0, 0))
-        tpoly.Points.Add(New Point(0, MasterCanvas.ActualWidth))
-        tpoly.Points.Add(New Point(MasterCanvas.ActualWidth, MasterCanvas.ActualWidth))
+        tpoly.Points.Add(New Point(0, MasterCanvas.ActualHeight))
+        tpoly.Points.Add(New Point(MasterCanvas.ActualWidth, MasterCanvas.ActualHeight))
         tpoly.Points.Add(New Point(MasterCanvas.ActualWidth, 0))
         tpoly.Points.Add(New Point(0, 0))
         'add the polygon points
@@ -370,8 +370,8 @@ Partial Public Class PaddockDensityWindow
     End Sub
     ''' <summary>
     ''' Recolours every paddock that has a population row for the selected property and date.
-    ''' Paddocks without a row keep their current fill and tooltip. Any failure is ignored and
-    ''' leaves the previous colours.
+    ''' Paddocks without a row keep their current fill and tooltip. A failure is shown, and the
+    ''' paddocks not yet reached keep their previous colours.
     ''' </summary>
     Private Sub LoadHeatMap()
         Try
@@ -396,7 +396,7 @@ Partial Public Class PaddockDensityWindow
                 End If
             Next
         Catch ex As Exception
-
+            MsgBox("Failed to load paddock populations: " & ex.Message)
         End Try
     End Sub
     ''' <summary>
@@ -468,7 +468,7 @@ Partial Public Class PaddockDensityWindow
                 End If
                 If SelectedPolyGUID <> pd.PaddockGUID Then
                     p.Stroke = New SolidColorBrush(System.Windows.Media.Colors.Black)
-                    p.StrokeThickness = 3
+                    p.StrokeThickness = 3 / MasterCanvas.LayoutTransform.Value.M11
                     p.Opacity = Slider2.Value
                 End If
             End If

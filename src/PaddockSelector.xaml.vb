@@ -65,6 +65,7 @@ Partial Public Class PaddockSelectorWindow
         Dim ScrollViewerBack As New SolidColorBrush(SystemColors.ControlLightColor)
         ScrollViewer1.Background = ScrollViewerBack
         Button3.IsEnabled = False
+        zIndex = 0
     End Sub
 
     Private Sub LoadProperties()
@@ -189,7 +190,7 @@ Partial Public Class PaddockSelectorWindow
                 AddHandler pg.MouseLeave, AddressOf DeSelectPoly
                 MasterCanvas.Children.Add(pg)
                 ' Each paddock draws above the ones added before it. They stay under the mask's
-                ' 999 while fewer than 999 have been added.
+                ' 999 while the property has fewer than 999 paddocks.
                 zIndex += 1
                 Panel.SetZIndex(pg, zIndex)
                 ' Labels are deferred to the next LayoutUpdated, when rendered geometry is
@@ -234,8 +235,8 @@ Partial Public Class PaddockSelectorWindow
     Private Function CreateInversePoly(ByVal p As Polygon) As Polygon
         Dim iPoly As New Polygon
         iPoly.Points.Add(New Point(0, 0))
-        iPoly.Points.Add(New Point(0, MasterCanvas.ActualWidth))
-        iPoly.Points.Add(New Point(MasterCanvas.ActualWidth, MasterCanvas.ActualWidth))
+        iPoly.Points.Add(New Point(0, MasterCanvas.ActualHeight))
+        iPoly.Points.Add(New Point(MasterCanvas.ActualWidth, MasterCanvas.ActualHeight))
         iPoly.Points.Add(New Point(MasterCanvas.ActualWidth, 0))
         iPoly.Points.Add(New Point(0, 0))
 
@@ -318,12 +319,12 @@ Partial Public Class PaddockSelectorWindow
                 End If
                 If SelectedPolyGUID <> tag.PaddockGUID Then
                     p.Stroke = New SolidColorBrush(Colors.Black)
-                    p.StrokeThickness = 3.0
+                    p.StrokeThickness = 3.0 / MasterCanvas.LayoutTransform.Value.M11
 
                     If tag.ColourGroup.Length > 0 Then
                         Try
                             p.Fill = New SolidColorBrush(ColorConverter.ConvertFromString(tag.ColourGroup))
-                            p.StrokeThickness = 3.0
+                            p.StrokeThickness = 3.0 / MasterCanvas.LayoutTransform.Value.M11
                             p.Opacity = 0.3
                         Catch ex As Exception
                             p.Fill = New SolidColorBrush(Brushes.White.Color)

@@ -73,18 +73,18 @@ Public Class TextShapeDecoration
 
         Try
             ' Text starts as 14-unit black text. TextBold sets the weight to bold, and TextItialic
-            ' sets the size to 20.
-            formattedText = New FormattedText(text, CultureInfo.CurrentUICulture, Me.FlowDirection, New Typeface("Veranda"), 14, Brushes.Black)
+            ' sets the style to italic.
+            formattedText = New FormattedText(text, CultureInfo.CurrentUICulture, Me.FlowDirection, New Typeface("Verdana"), 14, Brushes.Black)
             If GetTextBold(Me.AdornedElement) Then
                 formattedText.SetFontWeight(FontWeights.Bold)
             End If
             If GetTextItialic(Me.AdornedElement) Then
-                formattedText.SetFontSize(20)
+                formattedText.SetFontStyle(FontStyles.Italic)
             End If
         Catch ex As Exception
-            ' The fallback drops the bold and size changes. It repeats the same constructor call,
+            ' The fallback drops the bold and italic changes. It repeats the same constructor call,
             ' so an error from that call still escapes.
-            formattedText = New FormattedText(text, CultureInfo.CurrentUICulture, Me.FlowDirection, New Typeface("Veranda"), 14, Brushes.Black)
+            formattedText = New FormattedText(text, CultureInfo.CurrentUICulture, Me.FlowDirection, New Typeface("Verdana"), 14, Brushes.Black)
         End Try
 
 
