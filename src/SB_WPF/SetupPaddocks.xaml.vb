@@ -45,9 +45,10 @@ Namespace SB_WPF
         Private ActivePOI As POI_Pin = Nothing
         ''' <summary>
         ''' Highest z-index handed to a paddock or to the tracing path. Pins are renumbered from one
-        ''' above it. The perimeter (1000) and its mask (999) use fixed values.
+        ''' above it. The perimeter (1000) and its mask (999) use fixed values. It starts at 1, above
+        ''' the 0 that every new shape has, so a new shape is always below it and gets raised.
         ''' </summary>
-        Private zIndex As Integer = 0
+        Private zIndex As Integer = 1
         ''' <summary>
         ''' The live line of the outline being traced, or Nothing when no trace is in progress.
         ''' </summary>
@@ -211,6 +212,7 @@ Namespace SB_WPF
             tbPropImage.Text = ""
             tbPropSize.Text = ""
             ListBox1.ItemsSource = Nothing
+            zIndex = 1
             Return
         End Sub
 
@@ -663,11 +665,11 @@ Namespace SB_WPF
                     MasterCanvas.Background = ib
                     tbPropImage.Text = ofd.FileName
                 Catch exp As Exception
-
+                    ' A file that is not an image keeps the previous background and changes nothing.
+                    MsgBox("Failed to load the map image: " & exp.Message)
+                    Exit Sub
                 End Try
             End If
-            ' Marked as changed whether or not a new image loaded. A load failure keeps the
-            ' previous background.
             SaveRequired = True
         End Sub
 
@@ -873,9 +875,8 @@ Namespace SB_WPF
         Private Function CreateInversePoly(ByVal p As Polygon) As Polygon
             Dim PInver As New Polygon
             PInver.Points.Add(New Point(0, 0))
-            ' Width is used for both sides. The canvas is declared 2000 by 2000.
-            PInver.Points.Add(New Point(0, MasterCanvas.ActualWidth))
-            PInver.Points.Add(New Point(MasterCanvas.ActualWidth, MasterCanvas.ActualWidth))
+            PInver.Points.Add(New Point(0, MasterCanvas.ActualHeight))
+            PInver.Points.Add(New Point(MasterCanvas.ActualWidth, MasterCanvas.ActualHeight))
             PInver.Points.Add(New Point(MasterCanvas.ActualWidth, 0))
             PInver.Points.Add(New Point(0, 0))
             For Each pnt In p.Points
@@ -1437,7 +1438,7 @@ Namespace SB_WPF
         End Sub
         Private Sub ApplyNormalPolyStyle(ByVal p As Polygon)
             If Not IsNothing(p) Then
-                p.StrokeThickness = 3
+                p.StrokeThickness = 3 / MasterCanvas.LayoutTransform.Value.M11
                 p.Opacity = 0.3
                 Dim P_paddock As Paddock = TryCast(p.Tag, Paddock)
                 If Not IsNothing(P_paddock) AndAlso P_paddock.PaddockName.Length > 0 Then
@@ -1998,7 +1999,8 @@ Namespace SB_WPF
 
         Private Sub Window1_DragOver(ByVal sender As Object, ByVal e As System.Windows.DragEventArgs) Handles Me.DragOver
             ' Mouse-move events are not raised while DoDragDrop runs, so the drag image is moved
-            ' from DragOver.
+            ' from DragOver. A drag from outside the window has no drag image.
+            If IsNothing(Me.dragAdorner) Then Exit Sub
             If DragObjectIsImage Then
                 Me.dragAdorner.UpdatePOIPosition(e.GetPosition(MasterGrid))
             Else
