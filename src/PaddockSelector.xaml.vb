@@ -49,8 +49,7 @@ Partial Public Class PaddockSelectorWindow
         ' helper only here.
         dbcls.ConnString = Me.ConnString
         ClearCanvas()
-        ' Select stays disabled until a paddock is clicked, so it can only return a GUID taken
-        ' from a clicked paddock.
+        ' Select stays disabled until a paddock or site is chosen.
         Button1.IsEnabled = False
         LoadProperties()
         ' The flag is cleared only after the first property has loaded, so zoom changes made
@@ -88,7 +87,9 @@ Partial Public Class PaddockSelectorWindow
             ComboBox2.ItemsSource = dt.DefaultView
             ComboBox2.DisplayMemberPath = "LocationCode"
             ComboBox2.SelectedValuePath = "LocationGUID"
-            ComboBox2.SelectedItem = 0
+            ' Selecting index 0 raises SelectionChanged, which chooses the first site. While the
+            ' window loads, the handler skips it, so Select stays disabled until the user chooses.
+            ComboBox2.SelectedIndex = 0
         Catch ex As Exception
             MsgBox("Failed to load sites for current property: " & ex.Message)
         End Try
