@@ -16,13 +16,13 @@ Public Class dbInteraction
         Dim myConnection As SqlConnection = New SqlConnection(ConnString)
         ' All columns are returned, and the caller gets the single filled table.
         Dim Query As String = "SELECT * from Account_Property"
-        Dim rsPics As SqlDataAdapter = New SqlDataAdapter(Query, myConnection)
+        Dim myAdapter As SqlDataAdapter = New SqlDataAdapter(Query, myConnection)
 
         'instantiate DataSet Object
         Dim myDS As New DataSet()
 
         'Populate DataSet with results
-        rsPics.Fill(myDS, "Account_Property")
+        myAdapter.Fill(myDS, "Account_Property")
 
         'Return DataSet Tables
         Return myDS.Tables.Item(0)
@@ -764,7 +764,7 @@ Public Class dbInteraction
             End If
         Catch ex As Exception
             ' Any error is reported as "not in destination", so the move would go ahead.
-            Return CType(False, Boolean)
+            Return False
         Finally
             myConnection.Close()
         End Try
@@ -798,7 +798,7 @@ Public Class dbInteraction
             End If
         Catch ex As Exception
             ' Any error is reported as not withheld.
-            Return CType(False, Boolean)
+            Return False
         Finally
             myConnection.Close()
         End Try
