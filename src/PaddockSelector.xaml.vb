@@ -133,22 +133,21 @@ Partial Public Class PaddockSelectorWindow
 
     Private Sub LoadMapPoly()
         If Not IsNothing(CurrentMap) AndAlso Not IsNothing(CurrentMap.MapPropertyPoly) Then
-            Dim parent As New Polygon
+            Dim MapPoly As New Polygon
             For Each p As dbInteraction.PolyPoints In CurrentMap.MapPropertyPoly
-                parent.Points.Add(New Point(p.X, p.Y))
+                MapPoly.Points.Add(New Point(p.X, p.Y))
             Next
-            parent.Tag = "Map"
-            parent.Stroke = New SolidColorBrush(Colors.Yellow)
-            parent.StrokeThickness = 5.0
-            MasterCanvas.Children.Add(parent)
+            MapPoly.Tag = "Map"
+            MapPoly.Stroke = New SolidColorBrush(Colors.Yellow)
+            MapPoly.StrokeThickness = 5.0
+            MasterCanvas.Children.Add(MapPoly)
             ' The outline (1000) and the mask (999) sit above all paddocks. Paddocks stay visible
             ' and clickable through the mask's hole.
-            Panel.SetZIndex(parent, 1000)
-            Dim Pin As New Polygon
-            Pin = CreateInversePoly(parent)
-            Pin.Tag = "InverseMap"
-            MasterCanvas.Children.Add(Pin)
-            Panel.SetZIndex(Pin, 999)
+            Panel.SetZIndex(MapPoly, 1000)
+            Dim InversePoly As Polygon = CreateInversePoly(MapPoly)
+            InversePoly.Tag = "InverseMap"
+            MasterCanvas.Children.Add(InversePoly)
+            Panel.SetZIndex(InversePoly, 999)
         End If
     End Sub
 
@@ -355,10 +354,10 @@ Partial Public Class PaddockSelectorWindow
         ' The slider's XAML Value fires this handler during InitializeComponent, before anything
         ' is loaded; the flag skips that call.
         If Not formloading Then
-            Dim dppct As Double = Slider1.Value
+            Dim scale As Double = Slider1.Value
             ' A LayoutTransform, unlike a RenderTransform, changes the canvas's laid-out size, so
             ' the ScrollViewer's scroll range follows the zoom.
-            MasterCanvas.LayoutTransform = New ScaleTransform(dppct, dppct, 0.0, 0.0)
+            MasterCanvas.LayoutTransform = New ScaleTransform(scale, scale, 0.0, 0.0)
             For Each obj In MasterCanvas.Children
                 If obj.GetType Is GetType(Polygon) Then
                     Dim tvp As Polygon = TryCast(obj, Polygon)
@@ -366,9 +365,9 @@ Partial Public Class PaddockSelectorWindow
                     If Not IsNothing(tag) Then
                         ' Stroke widths are divided by the zoom so outlines keep the same
                         ' on-screen width. At a zoom of 2 they become 1.5 and 2.5.
-                        tvp.StrokeThickness = 3.0 / dppct
+                        tvp.StrokeThickness = 3.0 / scale
                     Else
-                        tvp.StrokeThickness = 5.0 / dppct
+                        tvp.StrokeThickness = 5.0 / scale
                     End If
                 End If
             Next
@@ -378,7 +377,7 @@ Partial Public Class PaddockSelectorWindow
     Private Sub MasterCanvas_MouseWheel(ByVal sender As System.Object, ByVal e As System.Windows.Input.MouseWheelEventArgs) Handles MasterCanvas.MouseWheel
         ' One wheel notch (Delta 120) changes the zoom by 0.1, and a Delta of -240 changes it by
         ' -0.2. The slider keeps the result within 0.1 to 3.
-        Dim zoom As Double = CDbl(e.Delta / 120) * 0.1
+        Dim zoom As Double = e.Delta / 120 * 0.1
         Slider1.Value = Slider1.Value + zoom
         ' Marking the event handled stops the ScrollViewer from also scrolling on the wheel.
         e.Handled = True
@@ -402,7 +401,7 @@ Partial Public Class PaddockSelectorWindow
 
         ' Existing label adorners are removed first so that each pass replaces the labels rather
         ' than stacking new ones on top.
-        Dim FlakeAdorners As New List(Of Adorner)
+        Dim OldAdorners As New List(Of Adorner)
         For Each obj In MasterCanvas.Children
             Dim m As Polygon = TryCast(obj, Polygon)
             If Not IsNothing(m) Then
@@ -410,13 +409,13 @@ Partial Public Class PaddockSelectorWindow
                 If Not IsNothing(pad) Then
                     If Not IsNothing(adLayer.GetAdorners(m)) Then
                         For Each mAdorner As Adorner In adLayer.GetAdorners(m)
-                            FlakeAdorners.Add(mAdorner)
+                            OldAdorners.Add(mAdorner)
                         Next
                     End If
                 End If
             End If
         Next
-        For Each mAdorner As Adorner In FlakeAdorners
+        For Each mAdorner As Adorner In OldAdorners
             adLayer.Remove(mAdorner)
         Next
 
@@ -445,17 +444,17 @@ Partial Public Class PaddockSelectorWindow
                                 ' xi=70 and yi=30, so the anchor starts at (170,80).
                                 Dim xi As Integer = ((R - L) / 2) - H
                                 Dim yi As Integer = ((B - T) / 2) - W
-                                Dim PtAnchor As New Point(CDbl(L + xi), CDbl(T + yi))
+                                Dim PtAnchor As New Point(L + xi, T + yi)
                                 Dim X As Integer = PtAnchor.X
-                                Dim pptLoc As Boolean = False
+                                Dim GaveUp As Boolean = False
                                 ' Steps right one unit at a time until the point lies inside the
                                 ' rendered fill. If nothing is found by x=2000 (the canvas width),
                                 ' the starting X is put back.
-                                Do Until pptLoc OrElse TLPointIsInPoly(PtAnchor, tvp)
+                                Do Until GaveUp OrElse TLPointIsInPoly(PtAnchor, tvp)
                                     PtAnchor.X += 1.0
-                                    If PtAnchor.X > 2000.0 Then pptLoc = True
+                                    If PtAnchor.X > 2000.0 Then GaveUp = True
                                 Loop
-                                If pptLoc Then PtAnchor.X = X
+                                If GaveUp Then PtAnchor.X = X
                                 Dim ptex As Point = PtAnchor
                                 ptex.X += 15.0
                                 ptex.Y += 15.0
@@ -465,7 +464,7 @@ Partial Public Class PaddockSelectorWindow
                                 tag.LabelAnchorY = ptex.Y
                                 TextShapeDecoration.SetAnchor(tvp, ptex)
                             Else
-                                Dim ptex As New Point(CDbl(tag.LabelAnchorX), CDbl(tag.LabelAnchorY))
+                                Dim ptex As New Point(tag.LabelAnchorX, tag.LabelAnchorY)
                                 TextShapeDecoration.SetAnchor(tvp, ptex)
                             End If
 
