@@ -76,7 +76,7 @@ Partial Public Class AnimalMoverWindow
     ''' first property fires SelectionChanged, which loads the map. Locations must be loaded before
     ''' LoadLocAnimals builds its DataView. Clearing formloading last enables zooming.
     ''' </summary>
-    Private Sub PaddockSelector_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
+    Private Sub AnimalMover_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
         dbcls.ConnString = ConnString
         dtpDate.Value = Date.Today
         ClearCanvas()
@@ -156,8 +156,7 @@ Partial Public Class AnimalMoverWindow
             Panel.SetZIndex(MapPoly, 1000)
 
             'Now we create the inverse of the MapPoly to be used as a mask over all the other content
-            Dim InversePoly As New Polygon
-            InversePoly = CreateInversePoly(MapPoly)
+            Dim InversePoly As Polygon = CreateInversePoly(MapPoly)
             InversePoly.Tag = "InverseMap"
             MasterCanvas.Children.Add(InversePoly)
             Panel.SetZIndex(InversePoly, 999)
@@ -334,7 +333,7 @@ Partial Public Class AnimalMoverWindow
         gbAnimalsInLoc.Content = "Animals in: " & PaddockName
     End Sub
 
-    Private Sub PaddockSelector_PreviewMouseDown(ByVal sender As Object, ByVal e As System.Windows.Input.MouseButtonEventArgs) Handles Me.PreviewMouseDown
+    Private Sub AnimalMover_PreviewMouseDown(ByVal sender As Object, ByVal e As System.Windows.Input.MouseButtonEventArgs) Handles Me.PreviewMouseDown
         ' Clicking a paddock selects it. Clicking a polygon without paddock data, such as the map
         ' outline or the mask, clears the selection.
         If (e.Source.GetType Is GetType(Polygon)) Then
@@ -386,7 +385,6 @@ Partial Public Class AnimalMoverWindow
     Private Sub grdLocAnimals_PreviewMouseMove(ByVal sender As Object, ByVal e As System.Windows.Input.MouseEventArgs)
         If (Mouse.LeftButton = MouseButtonState.Pressed) AndAlso grdLocAnimals.SelectedItems.Count > 0 Then
             Dim dragSource As XamDataGrid = grdLocAnimals
-            data = Nothing
             data = dragSource.SelectedItems
             Dim cell As New Label
             If TypeOf data Is DataPresenterBase.SelectedItemHolder And Mouse.LeftButton = MouseButtonState.Pressed Then
@@ -407,7 +405,7 @@ Partial Public Class AnimalMoverWindow
     ''' paddock resets the target to Empty. A drag from outside the window, with no drag image,
     ''' is ignored.
     ''' </summary>
-    Private Sub Window1_DragOver(ByVal sender As Object, ByVal e As System.Windows.DragEventArgs) Handles Me.DragOver
+    Private Sub AnimalMover_DragOver(ByVal sender As Object, ByVal e As System.Windows.DragEventArgs) Handles Me.DragOver
         If IsNothing(dragAdorner) Then Exit Sub
         dragAdorner.UpdatePosition(e.GetPosition(MasterGrid))
         If (e.Source.GetType Is GetType(Polygon)) Then
@@ -427,7 +425,7 @@ Partial Public Class AnimalMoverWindow
         End If
     End Sub
 
-    Private Sub Window1_Drop(ByVal sender As Object, ByVal e As System.Windows.DragEventArgs) Handles Me.Drop
+    Private Sub AnimalMover_Drop(ByVal sender As Object, ByVal e As System.Windows.DragEventArgs) Handles Me.Drop
         DragSuccedded = True
         RemoveAdorner()
         ' SelectedPolyGUID is a Guid, so assigning Nothing stores Guid.Empty and IsNothing is
@@ -597,19 +595,19 @@ Partial Public Class AnimalMoverWindow
         Try
             For Each o As Object In MasterCanvas.Children
                 If o.GetType() Is GetType(Polygon) Then
-                    Dim QuestPoly As Polygon = CType(o, Polygon)
-                    Dim mp As Paddock = TryCast(QuestPoly.Tag, Paddock)
+                    Dim PaddockPoly As Polygon = CType(o, Polygon)
+                    Dim mp As Paddock = TryCast(PaddockPoly.Tag, Paddock)
                     If Not IsNothing(mp) Then
                         If mp.PaddockName.Length > 0 Then
-                            TextShapeDecoration.SetText(QuestPoly, mp.PaddockName)
+                            TextShapeDecoration.SetText(PaddockPoly, mp.PaddockName)
                             ' A saved anchor of (0,0) counts as unset and is recomputed. The
                             ' anchor found is stored back on the Paddock, so later label passes
                             ' reuse it instead of scanning again.
                             If IsNothing(mp.LabelAnchorX) Or IsNothing(mp.LabelAnchorY) Or (mp.LabelAnchorX = 0 And mp.LabelAnchorY = 0) Then
-                                pLeft = PGetLeft(QuestPoly)
-                                pTop = PGetTop(QuestPoly)
-                                pRight = PGetRight(QuestPoly)
-                                pBottom = PGetBottom(QuestPoly)
+                                pLeft = PGetLeft(PaddockPoly)
+                                pTop = PGetTop(PaddockPoly)
+                                pRight = PGetRight(PaddockPoly)
+                                pBottom = PGetBottom(PaddockPoly)
                                 Dim TextHeight As Integer = 20
                                 Dim TextWidth As Integer = 6 * mp.PaddockName.Length
                                 Dim RectWidth As Integer = pRight - pLeft
@@ -627,7 +625,7 @@ Partial Public Class AnimalMoverWindow
                                 ' Walks right until the point falls inside the filled polygon,
                                 ' giving up past x 2000 (the canvas edge). If it gives up, it
                                 ' returns to the starting x so the label still goes somewhere.
-                                While done = False And Not TLPointIsInPoly(p, QuestPoly)
+                                While done = False And Not TLPointIsInPoly(p, PaddockPoly)
                                     p.X = p.X + 1
                                     If p.X > 2000 Then
                                         done = True
@@ -641,15 +639,15 @@ Partial Public Class AnimalMoverWindow
                                 p1.Y = p1.Y + 15
                                 mp.LabelAnchorX = p1.X
                                 mp.LabelAnchorY = p1.Y
-                                TextShapeDecoration.SetAnchor(QuestPoly, p1)
+                                TextShapeDecoration.SetAnchor(PaddockPoly, p1)
                             Else
                                 Dim p2 As New Point(mp.LabelAnchorX, mp.LabelAnchorY)
-                                TextShapeDecoration.SetAnchor(QuestPoly, p2)
+                                TextShapeDecoration.SetAnchor(PaddockPoly, p2)
                             End If
-                            Dim linkDetachmentAdorner As New TextShapeDecoration(QuestPoly)
-                            linkDetachmentAdorner.IsHitTestVisible = False
-                            linkDetachmentAdorner.ClipToBounds = True
-                            layer.Add(linkDetachmentAdorner)
+                            Dim LabelAdorner As New TextShapeDecoration(PaddockPoly)
+                            LabelAdorner.IsHitTestVisible = False
+                            LabelAdorner.ClipToBounds = True
+                            layer.Add(LabelAdorner)
                             l = l + 1
                         Else
                             LabelsRequired = False
