@@ -34,7 +34,7 @@ Partial Public Class PaddockDensityWindow
     ''' formloading only blocks the slider, date and checkbox handlers. Both combo box handlers
     ''' still run while the window loads.
     ''' </summary>
-    Private Sub Window1_Loaded(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
+    Private Sub PaddockDensity_Loaded(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
         dtpDate.Value = DateTime.Today
         ' The connection string must be set before any load below, and ConnString must be assigned
         ' before the window is shown.
@@ -147,8 +147,7 @@ Partial Public Class PaddockDensityWindow
             MasterCanvas.Children.Add(RefPoly)
             ' The outline (1000) and mask (999) sit above the paddocks.
             Panel.SetZIndex(RefPoly, 1000)
-            Dim IVPoly As New Polygon
-            IVPoly = CreateInversePoly(RefPoly)
+            Dim IVPoly As Polygon = CreateInversePoly(RefPoly)
             IVPoly.Tag = "InverseMap"
             MasterCanvas.Children.Add(IVPoly)
             Panel.SetZIndex(IVPoly, 999)
@@ -375,8 +374,7 @@ Partial Public Class PaddockDensityWindow
     ''' </summary>
     Private Sub LoadHeatMap()
         Try
-            Dim dtCurrentPopulations As New DataTable
-            dtCurrentPopulations = dbcls.GetPropertySitePopulations(ComboBox1.SelectedValue, dtpDate.Value)
+            Dim dtCurrentPopulations As DataTable = dbcls.GetPropertySitePopulations(ComboBox1.SelectedValue, dtpDate.Value)
             '****** Code below should read through each row in the datatable and colour the matching polies with the correct colour.
             For Each ob In MasterCanvas.Children
                 Dim p As Polygon = TryCast(ob, Polygon)
@@ -579,15 +577,14 @@ Partial Public Class PaddockDensityWindow
                                 Dim yOffSet As Integer = ((pBottom - pTop) / 2) - MarginH
                                 Dim p As Point = New Point(pLeft + xOffSet, pTop + yOffSet)
                                 Dim RefX As Integer = p.X
-                                Dim TriggerCount As Boolean = False
+                                Dim GaveUp As Boolean = False
                                 ' Steps right one pixel at a time until the point lies inside the
                                 ' fill. It gives up past x 2000 and returns to the starting x.
-                                While Not TriggerCount AndAlso Not TLPointIsInPoly(p, shapeo)
-                                    'Ievel up for next test case
+                                While Not GaveUp AndAlso Not TLPointIsInPoly(p, shapeo)
                                     p.X = p.X + 1
-                                    If p.X > 2000 Then TriggerCount = True
+                                    If p.X > 2000 Then GaveUp = True
                                 End While
-                                If TriggerCount Then p.X = RefX
+                                If GaveUp Then p.X = RefX
                                 Dim sPoint As Point = p
                                 sPoint.X = sPoint.X + 15
                                 sPoint.Y = sPoint.Y + 15
@@ -757,8 +754,7 @@ Partial Public Class PaddockDensityWindow
                 Dim tStr As String = XamNumericEditor1.Value.ToString & " - " & XamNumericEditor2.Value.ToString
                 Dim tColour As New Color
                 Dim tNew As PopLegendSetupItem
-                Dim tBrush As New SolidColorBrush
-                tBrush = TryCast(Rectangle1.Fill, SolidColorBrush)
+                Dim tBrush As SolidColorBrush = TryCast(Rectangle1.Fill, SolidColorBrush)
                 tColour = tBrush.Color
                 tNew = New PopLegendSetupItem(tColour, tStr)
                 AddHandler tNew.RemovePopItem, AddressOf RemoveLastItem
@@ -774,14 +770,13 @@ Partial Public Class PaddockDensityWindow
             XamNumericEditor1.Value = XamNumericEditor2.Value + 1
             XamNumericEditor2.Value = XamNumericEditor1.Value + 1
             Dim tColour2 As New Color
-            Dim i As New SolidColorBrush
-            ' i is the brush in Rectangle1.Fill, changed in place. tColour above is a Color
-            ' structure, so the band already added keeps its own colour.
-            i = TryCast(Rectangle1.Fill, SolidColorBrush)
-            tColour2 = i.Color
+            ' SwatchBrush is the brush in Rectangle1.Fill, changed in place. tColour above is a
+            ' Color structure, so the band already added keeps its own colour.
+            Dim SwatchBrush As SolidColorBrush = TryCast(Rectangle1.Fill, SolidColorBrush)
+            tColour2 = SwatchBrush.Color
             IncrementColour(tColour2)
-            i.Color = tColour2
-            Rectangle1.Fill = i
+            SwatchBrush.Color = tColour2
+            Rectangle1.Fill = SwatchBrush
         Else
             MsgBox("Max value must be greater than or equal to Min value, check your Max value and try again.")
         End If
