@@ -54,7 +54,7 @@ Namespace SB_WPF
         ''' </summary>
         Private link As LineGeometry
         ''' <summary>
-        ''' True until Window1_Loaded finishes. It suppresses save prompts, slider scaling,
+        ''' True until SetupPaddocks_Loaded finishes. It suppresses save prompts, slider scaling,
         ''' pointer-mode setup and unit-conversion prompts.
         ''' </summary>
         Private formloading As Boolean = True
@@ -81,7 +81,7 @@ Namespace SB_WPF
         'Conn String
         Private _ConnString As String = ""
         ''' <summary>
-        ''' Must be set before the window loads, because Window1_Loaded passes it to dbcls.
+        ''' Must be set before the window loads, because SetupPaddocks_Loaded passes it to dbcls.
         ''' </summary>
         Public Property ConnString() As String
             Get
@@ -115,7 +115,7 @@ Namespace SB_WPF
 
         End Sub
 
-        Private Sub Window1_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
+        Private Sub SetupPaddocks_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
             'Initialize conn string
             Me.dbcls.ConnString = Me.ConnString
 
@@ -326,10 +326,9 @@ Namespace SB_WPF
                 Panel.SetZIndex(mapPoly, 1000)
 
                 'Add inverse poly for masking
-                Dim invPoly As New Polygon
                 ' The mask sits just under the perimeter line (999 vs 1000) and above the
                 ' paddocks.
-                invPoly = CreateInversePoly(mapPoly)
+                Dim invPoly As Polygon = CreateInversePoly(mapPoly)
                 invPoly.ContextMenu = PropPolyContextMenu
                 invPoly.Tag = "InverseMap"
                 MasterCanvas.Children.Add(invPoly)
@@ -673,7 +672,7 @@ Namespace SB_WPF
             SaveRequired = True
         End Sub
 
-        Private Sub btnMap_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnMap.Checked
+        Private Sub btnMap_Checked(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnMap.Checked
             _mapping = True
             _nav = False
             _moving = False
@@ -937,7 +936,7 @@ Namespace SB_WPF
             End If
         End Sub
 
-        Private Sub Window1_PreviewMouseDown(ByVal sender As Object, ByVal e As System.Windows.Input.MouseButtonEventArgs) Handles Me.PreviewMouseLeftButtonDown
+        Private Sub SetupPaddocks_PreviewMouseDown(ByVal sender As Object, ByVal e As System.Windows.Input.MouseButtonEventArgs) Handles Me.PreviewMouseLeftButtonDown
 
             'close tag select popup if not clicking on an tag
             If e.Source.GetType IsNot GetType(POI_Pin) Then
@@ -1010,7 +1009,6 @@ Namespace SB_WPF
                                     NewPoly.ToolTip += GetPolyEstArea(NewPaddock.PolyPixelArea)
                                     'Add new poly
                                     NewPoly.Fill = New SolidColorBrush(Brushes.White.Color)
-                                    Dim P_VisualBrush As New VisualBrush
                                     NewPoly.Stroke = New SolidColorBrush(Colors.Black)
                                     ' Match the current zoom, the same way Slider1_ValueChanged
                                     ' sizes existing paddock strokes.
@@ -1123,8 +1121,7 @@ Namespace SB_WPF
                                     link = Nothing
 
                                     'Add Inverse Poly
-                                    Dim invPoly As New Polygon
-                                    invPoly = CreateInversePoly(NewPoly)
+                                    Dim invPoly As Polygon = CreateInversePoly(NewPoly)
                                     invPoly.Tag = "InverseMap"
                                     invPoly.ContextMenu = PropPolyContextMenu
                                     MasterCanvas.Children.Add(invPoly)
@@ -1212,7 +1209,7 @@ Namespace SB_WPF
 
         End Sub
 
-        Private Sub Window1_PreviewMouseMove(ByVal sender As Object, ByVal e As System.Windows.Input.MouseEventArgs) Handles Me.PreviewMouseMove
+        Private Sub SetupPaddocks_PreviewMouseMove(ByVal sender As Object, ByVal e As System.Windows.Input.MouseEventArgs) Handles Me.PreviewMouseMove
             If _mapping AndAlso _mappingstarted Then
 
                 'Draw active line
@@ -1272,7 +1269,7 @@ Namespace SB_WPF
             End If
         End Sub
 
-        Private Sub Window1_PreviewMouseUp(ByVal sender As Object, ByVal e As System.Windows.Input.MouseButtonEventArgs) Handles Me.PreviewMouseLeftButtonUp
+        Private Sub SetupPaddocks_PreviewMouseUp(ByVal sender As Object, ByVal e As System.Windows.Input.MouseButtonEventArgs) Handles Me.PreviewMouseLeftButtonUp
             If _moving AndAlso _movingstarted Then
                 If Not IsNothing(MovingPoly) Then
                     'Set the center point of the polygon as the mouse point
@@ -1337,7 +1334,7 @@ Namespace SB_WPF
 
         End Sub
 
-        Private Sub Window1_MouseRightButtonDown(ByVal sender As Object, ByVal e As System.Windows.Input.MouseButtonEventArgs) Handles Me.MouseRightButtonDown
+        Private Sub SetupPaddocks_MouseRightButtonDown(ByVal sender As Object, ByVal e As System.Windows.Input.MouseButtonEventArgs) Handles Me.MouseRightButtonDown
             If _mapping AndAlso _mappingstarted Then
                 'Cancel mapping
                 link = Nothing
@@ -1536,8 +1533,6 @@ Namespace SB_WPF
 
         Private Sub PolyDragEnter(ByVal sender As Object, ByVal e As System.Windows.DragEventArgs)
             Dim p As Polygon = TryCast(sender, Polygon)
-            Dim P_paddock As Paddock = p.Tag
-
             ApplySelectedPolyStyle(p)
         End Sub
 
@@ -1634,10 +1629,10 @@ Namespace SB_WPF
                 ' handled. The perimeter and its mask are Polygons too, so right-clicking them
                 ' sets ActivePoly, and that is how Remove Property Perimeter reaches this branch.
                 If Not IsNothing(ActivePoly) Then
-                    Dim nohead As String = TryCast(sender, MenuItem).Header.ToString
+                    Dim header As String = TryCast(sender, MenuItem).Header.ToString
                     ' Actions are chosen by the menu header text, so these strings must match the
-                    ' headers set in Window1_Loaded exactly.
-                    Select Case nohead
+                    ' headers set in SetupPaddocks_Loaded exactly.
+                    Select Case header
                         Case Is = "Bring to Front"
                             UpdatePolyZindex(ActivePoly)
                         Case Is = "Send to Back"
@@ -1703,8 +1698,8 @@ Namespace SB_WPF
                 End If
 
                 If Not IsNothing(ActivePOI) Then
-                    Dim nohead As String = TryCast(sender, MenuItem).Header.ToString
-                    Select Case nohead
+                    Dim header As String = TryCast(sender, MenuItem).Header.ToString
+                    Select Case header
                         Case Is = "Edit Description"
                             Dim P As POI_Pin = ActivePOI
                             Dim PO As POI = TryCast(P.Tag, POI)
@@ -1790,7 +1785,7 @@ Namespace SB_WPF
             End If
         End Sub
 
-        Private Sub Window1_MouseDoubleClick(ByVal sender As Object, ByVal e As System.Windows.Input.MouseButtonEventArgs) Handles Me.MouseDoubleClick
+        Private Sub SetupPaddocks_MouseDoubleClick(ByVal sender As Object, ByVal e As System.Windows.Input.MouseButtonEventArgs) Handles Me.MouseDoubleClick
             If _nav Then
                 If e.Source.GetType Is GetType(Canvas) Then
                     ' Each double-click zooms in by 0.5 and scrolls towards the clicked point.
@@ -1875,27 +1870,27 @@ Namespace SB_WPF
                                     'move the text anchor right in 1 pixel increments until it is "on the poly"
                                     Dim n_x As Integer = anchor.X
 
-                                    Dim fnshd As Boolean = False
+                                    Dim GaveUp As Boolean = False
                                     ' Walk right until the point is inside the fill. At the canvas
                                     ' width (2000) give up and keep the estimate. A concave
                                     ' paddock can leave the estimate outside the fill.
-                                    While Not fnshd AndAlso Not TLPointIsInPoly(anchor, poly)
+                                    While Not GaveUp AndAlso Not TLPointIsInPoly(anchor, poly)
                                         'Move text right 1 pixel until its within polygon
                                         anchor.X = anchor.X + 1
                                         If anchor.X > 2000 Then
-                                            fnshd = True
+                                            GaveUp = True
                                         End If
                                     End While
-                                    If fnshd Then
+                                    If GaveUp Then
                                         anchor.X = n_x
                                     End If
 
-                                    Dim newAnchpr As Point = anchor
-                                    newAnchpr.X += 15
-                                    newAnchpr.Y += 15
-                                    P_paddock.LabelAnchorX = newAnchpr.X
-                                    P_paddock.LabelAnchorY = newAnchpr.Y
-                                    WPFShapeTextDecoration.TextShapeDecoration.SetAnchor(poly, newAnchpr)
+                                    Dim newAnchor As Point = anchor
+                                    newAnchor.X += 15
+                                    newAnchor.Y += 15
+                                    P_paddock.LabelAnchorX = newAnchor.X
+                                    P_paddock.LabelAnchorY = newAnchor.Y
+                                    WPFShapeTextDecoration.TextShapeDecoration.SetAnchor(poly, newAnchor)
                                 Else
                                     'Set anchor to paddock label anchor
                                     WPFShapeTextDecoration.TextShapeDecoration.SetAnchor(poly, New Point(P_paddock.LabelAnchorX, P_paddock.LabelAnchorY))
@@ -1997,7 +1992,7 @@ Namespace SB_WPF
             Return b
         End Function
 
-        Private Sub Window1_DragOver(ByVal sender As Object, ByVal e As System.Windows.DragEventArgs) Handles Me.DragOver
+        Private Sub SetupPaddocks_DragOver(ByVal sender As Object, ByVal e As System.Windows.DragEventArgs) Handles Me.DragOver
             ' Mouse-move events are not raised while DoDragDrop runs, so the drag image is moved
             ' from DragOver. A drag from outside the window has no drag image.
             If IsNothing(Me.dragAdorner) Then Exit Sub
@@ -2008,7 +2003,7 @@ Namespace SB_WPF
             End If
         End Sub
 
-        Private Sub Window1_Drop(ByVal sender As Object, ByVal e As System.Windows.DragEventArgs) Handles Me.Drop
+        Private Sub SetupPaddocks_Drop(ByVal sender As Object, ByVal e As System.Windows.DragEventArgs) Handles Me.Drop
             RemoveAdorner()
             DragStarted = False
             DragObjectIsImage = False
@@ -2202,9 +2197,6 @@ Namespace SB_WPF
             Dim ua As Single = (ax * (y3 - y1) + ay * (x1 - x3)) / (bx * ay - by * ax)
             Dim ub As Single = (bx * (y1 - y3) + by * (x3 - x1)) / (by * ax - bx * ay)
 
-            Dim intersectionX As Double = x1 + (ub * ax)
-            Dim intersectionY As Double = y1 + (ub * ay)
-
             Return (ua >= 0.0 And ua <= 1.0 And ub >= 0.0 And ub <= 1.0)
         End Function
 
@@ -2326,7 +2318,7 @@ Namespace SB_WPF
             SaveRequired = True
         End Sub
 
-        Private Sub TextBox2_TextChanged(ByVal sender As Object, ByVal e As System.Windows.Controls.TextChangedEventArgs) Handles tbPropSize.TextChanged
+        Private Sub tbPropSize_TextChanged(ByVal sender As Object, ByVal e As System.Windows.Controls.TextChangedEventArgs) Handles tbPropSize.TextChanged
             Try
                 If tbPropSize.Text.Length > 0 Then
                     ' CDbl follows the current culture. Text it cannot parse lands in the Catch,
