@@ -172,14 +172,14 @@ Public Class AdornerDragDrop
 
         If TypeOf element Is ContentControl Then ' from map or country, pin, bin... information rosters as the element is a ContentControl
 
-            Dim fromPoiPinContentControl As ContentControl = TryCast(element, ContentControl)
+            Dim fromContentControl As ContentControl = TryCast(element, ContentControl)
 
             ' code to add animals to paddocks from paddock pics
             Dim paddockRef As SetupPaddocksWindow.strPaddockRef = CType(data, SetupPaddocksWindow.strPaddockRef)
 
             ' Only the paddock name is shown, drawn with the source element's template.
             ret.Content = paddockRef.PaddockName
-            ret.ContentTemplate = fromPoiPinContentControl.ContentTemplate
+            ret.ContentTemplate = fromContentControl.ContentTemplate
 
         End If
 
@@ -202,14 +202,14 @@ Public Class AdornerDragDrop
 
         If TypeOf element Is ContentControl Then ' from map or country, pin, bin... information rosters as the element is a ContentControl
 
-            Dim fromPoiPinContentControl As ContentControl = TryCast(element, ContentControl)
+            Dim fromContentControl As ContentControl = TryCast(element, ContentControl)
 
             ' code to move animals from animal roster or barn to paddocks
             Dim nSelectedItemsHolder As Infragistics.Windows.DataPresenter.DataPresenterBase.SelectedItemHolder = CType(data, Infragistics.Windows.DataPresenter.DataPresenterBase.SelectedItemHolder)
 
             ' For example, three selected records show "  Moving 3 Animals".
             ret.Content = "  Moving " & nSelectedItemsHolder.Records.Count.ToString & " Animals"
-            ret.ContentTemplate = fromPoiPinContentControl.ContentTemplate
+            ret.ContentTemplate = fromContentControl.ContentTemplate
 
         End If
 

@@ -22,7 +22,6 @@ Public Class POIDecoration
         backgroundBrush.Opacity = 0.2
 
         Dim borderPen As New Pen(New SolidColorBrush(Colors.Navy), 1.5)
-        Dim ctrlWidth As Double = 5
         drawingContext.DrawRectangle(backgroundBrush, borderPen, rectSize)
     End Sub
 

@@ -30,7 +30,7 @@ Partial Public Class PopLegendItem
 #End Region
 
 
-    Private Sub UserControl1_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
+    Private Sub PopLegendItem_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
         Rectangle1.Stroke = New System.Windows.Media.SolidColorBrush(Colour)
         Rectangle1.Fill = New System.Windows.Media.SolidColorBrush(Colour)
         Label1.Content = PopLabel
