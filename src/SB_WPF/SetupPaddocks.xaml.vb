@@ -831,7 +831,6 @@ Namespace SB_WPF
         Public Overridable Sub POI_MouseDown(ByVal sender As Object, ByVal e As MouseButtonEventArgs)
 
             'Determine the ListBox related to the MouseDown event.
-            Dim lb As ListBox = TryCast(sender, ListBox)
             dragSource = CType(sender, ListBox)
             ' Create a UIElement to pass to the adorner.
             Dim source As New UIElement()
